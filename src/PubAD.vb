@@ -8,7 +8,7 @@ Imports Ionic.Zip
 
 Public Class PubAD
     '线程下载
-    Shared ADZipUrl As String = "http://192.168.1.2/RenmeVex/RenmeVex.zip"
+    Shared ADZipUrl As String = My.Settings.ADZipUrl
     Shared AppPath As String = AppDomain.CurrentDomain.BaseDirectory
     Shared ADDir As String = AppPath & "RalmevelAD"
     Shared ADZip As String = ADDir & "\ADFile.zip"
@@ -196,6 +196,7 @@ Public Class FileDir
     '复制文件
     Public Shared Function CopyFile(ByVal SourceFile As String, ByVal FilePath As String) As Boolean
         File.Copy(SourceFile, FilePath)
+        Return True
     End Function
     '判断文件夹是否存在
     Public Function IsExistDir(ByVal DirPath As String) As Boolean
@@ -297,7 +298,7 @@ Public Class HttpProc
         Dim ReturnV As Boolean = False
         Dim myPing As New System.Net.NetworkInformation.Ping
         Try
-            Dim MyReply As System.Net.NetworkInformation.PingReply = myPing.Send("www.baidu.com")
+            Dim MyReply As System.Net.NetworkInformation.PingReply = myPing.Send(My.Settings.PingHost)
             If MyReply.Status = System.Net.NetworkInformation.IPStatus.Success Then
                 ReturnV = True
             End If

@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://192.168.1.2/RenmeVex/RenmeVex.zip")>  _
+        Public ReadOnly Property ADZipUrl() As String
+            Get
+                Return CType(Me("ADZipUrl"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("www.baidu.com")>  _
+        Public ReadOnly Property PingHost() As String
+            Get
+                Return CType(Me("PingHost"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
