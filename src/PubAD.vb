@@ -67,9 +67,13 @@ Public Class PubAD
                     Dim MyImageFile As String = ADDir & "\" & OneAD.ImgName
                     If OneFileDir.IsExistFile(MyImageFile) Then
                         '文件存在
-                        Dim stream As Stream = FileOperate.FileToStream(MyImageFile)
-                        OneAD.OneImage = New Bitmap(stream)
-                        MyADs.Add(OneAD)
+                        Try
+                            Dim stream As Stream = FileOperate.FileToStream(MyImageFile)
+                            OneAD.OneImage = New Bitmap(stream)
+                            MyADs.Add(OneAD)
+                        Catch ex As Exception
+
+                        End Try
                     End If
                 Next
             End If
@@ -324,6 +328,7 @@ Public Class HttpProc
             If resp.StatusCode = HttpStatusCode.OK Then
                 result = True
             End If
+            resp.Close()
         Catch ex As WebException
             Try
                 result = (TryCast(ex.Response, HttpWebResponse).StatusCode <> HttpStatusCode.NotFound)
@@ -336,17 +341,19 @@ Public Class HttpProc
     '文件下载
     Public Function DownloadFile(ByVal URL As String, ByVal FileName As String) As Boolean
         Dim ReturnValue As Boolean = False
+        Dim myResponse As HttpWebResponse = Nothing
+        Dim sw As Stream = Nothing
         Try
 
             '打开网络连接
             Dim myRequest As HttpWebRequest = HttpWebRequest.Create(URL)
             myRequest.Method = "GET"
             myRequest.Timeout = 3000
-            Dim myResponse As HttpWebResponse = myRequest.GetResponse()
+            myResponse = myRequest.GetResponse()
             Dim sr As Stream = myResponse.GetResponseStream()
 
             '建立本地文件
-            Dim sw As Stream = New FileStream(FileName, FileMode.Create)
+            sw = New FileStream(FileName, FileMode.Create)
             Dim read As Integer
             Dim buffer As Byte() = New Byte(1023) {}
             '开始下载
@@ -364,6 +371,8 @@ Public Class HttpProc
         Catch ex As Exception
             ReturnValue = False
         Finally
+            If sw IsNot Nothing Then sw.Close()
+            If myResponse IsNot Nothing Then myResponse.Close()
         End Try
         ReturnValue = ReturnValue
         Return ReturnValue
@@ -382,8 +391,8 @@ Public Class PubXml
         Dim ParentNodes As XmlNodeList = elem.ChildNodes
         For Each Node As XmlNode In ParentNodes
             '将节点转换为元素，便于得到节点的属性值
-            Dim Elem1 As XmlElement = Node
-            If Elem1.Name = xName Then
+            Dim Elem1 As XmlElement = TryCast(Node, XmlElement)
+            If Elem1 IsNot Nothing AndAlso Elem1.Name = xName Then
                 ReturnValue = Elem1.InnerText
                 Exit For
             End If
@@ -402,8 +411,8 @@ Public Class PubXml
             Dim ParentNodes As XmlNodeList = elem.ChildNodes
             For Each Node As XmlNode In ParentNodes
                 '将节点转换为元素，便于得到节点的属性值
-                Dim Elem1 As XmlElement = Node
-                If Elem1.Name = xName Then
+                Dim Elem1 As XmlElement = TryCast(Node, XmlElement)
+                If Elem1 IsNot Nothing AndAlso Elem1.Name = xName Then
                     '设置元素的文本值
                     Elem1.InnerText = Xvalues
                     Exit For
