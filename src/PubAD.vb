@@ -23,9 +23,9 @@ Public Class PubAD
                 Dim DownDate As String = ""
                 DownDate = FileOperate.FileStreamReader(ADZipControl)
                 DownDate = Date.Parse(DownDate)
-                Dim dDate As Date = Format(CDate(DownDate), "yyyy-MM-dd").ToString()
+                Dim dDate As Date = Format(CDate(DownDate), "yyyy-MM-dd")
                 Dim NowDate As Date = Now
-                Dim NewDate As Date = Format(CDate(NowDate.Date), "yyyy-MM-dd").ToString()
+                Dim NewDate As Date = Format(NowDate.Date, "yyyy-MM-dd")
                 If dDate = NewDate Then
                     Exit Sub
                 End If
@@ -96,7 +96,7 @@ Public Class PubAD
             Exit Sub
         End If
         Dim ReturnDate As String = ""
-        ReturnDate = Format(Now, "yyyy-MM-dd").ToString()
+        ReturnDate = Format(Now, "yyyy-MM-dd")
         If OneFileDir.IsExistFile(ADZipControl) Then
             OneFileDir.DelFile(ADZipControl)
         End If
@@ -249,7 +249,7 @@ Public Class FileOperate
         Try
             Dim fReadStream As Stream = New FileStream(FilePath, FileMode.Open)
             Dim contents As New StreamReader(fReadStream, Encoding.UTF8, False)
-            MyStringReturn = contents.ReadToEnd().ToString()
+            MyStringReturn = contents.ReadToEnd()
             contents.Close()
             fReadStream.Close()
         Catch ex As Exception
@@ -374,7 +374,6 @@ Public Class HttpProc
             If sw IsNot Nothing Then sw.Close()
             If myResponse IsNot Nothing Then myResponse.Close()
         End Try
-        ReturnValue = ReturnValue
         Return ReturnValue
     End Function
 
@@ -445,7 +444,7 @@ Public Class PubXml
                 ReturnValue = Ser.Deserialize(TR)
             Finally
                 If TR IsNot Nothing Then
-                    CType(TR, IDisposable).Dispose()
+                    TR.Dispose()
                 End If
             End Try
         End If
@@ -463,7 +462,6 @@ Public Class PubXml
             MyReturnDataset.ReadXml(xmlReader)
             Return MyReturnDataset
         Catch ex As Exception
-            Dim MyMsg As String = ex.Message
             Return Nothing
         Finally
             If Not (xmlReader Is Nothing) Then
@@ -494,7 +492,6 @@ Public Class Zip
             ReturnValue = True
         Catch ex As Exception
         End Try
-        ReturnValue = ReturnValue
         Return ReturnValue
     End Function
     '判断压缩包内的文件名解压后是否位于解压目录之内
