@@ -51,13 +51,13 @@ Public Class PubAD
                 '不存在
                 Return MyADs
             End If
-            Dim ReturnXMlSting As String = ""
-            ReturnXMlSting = FileOperate.FileStreamReader(ADXmlFile)
-            If ReturnXMlSting = "" Then
+            Dim ReturnXmlString As String = ""
+            ReturnXmlString = FileOperate.FileStreamReader(ADXmlFile)
+            If ReturnXmlString = "" Then
                 Return MyADs
             End If
             Dim MyAds_XML As New List(Of RalmevelAD_Entity)
-            MyAds_XML = PubResponseXmlToEntity(ReturnXMlSting)
+            MyAds_XML = PubResponseXmlToEntity(ReturnXmlString)
 
             Dim OneAD As New RalmevelAD_Entity
             If MyAds_XML.Count >= 1 Then
@@ -134,18 +134,18 @@ Public Class PubAD
 
     End Function
     '解析广告内容
-    Private Shared Function PubResponseXmlToEntity(ByVal XmlSting As String) As List(Of RalmevelAD_Entity)
+    Private Shared Function PubResponseXmlToEntity(ByVal XmlString As String) As List(Of RalmevelAD_Entity)
         Dim MyADs As New List(Of RalmevelAD_Entity)
-        Dim MyFans As New DataSet
+        Dim ADDataSet As New DataSet
         Dim dt As New DataTable
-        MyFans = PubXml.ConvertXMLToDataSet(XmlSting)
+        ADDataSet = PubXml.ConvertXMLToDataSet(XmlString)
 
-        If MyFans Is Nothing Then
+        If ADDataSet Is Nothing Then
             Return MyADs
         End If
         Try
-            If MyFans.Tables.Count = 1 Then
-                dt = MyFans.Tables.Item("item")
+            If ADDataSet.Tables.Count = 1 Then
+                dt = ADDataSet.Tables.Item("item")
             End If
             '成功
             If dt Is Nothing Or dt.Rows.Count <= 0 Then
